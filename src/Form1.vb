@@ -75,13 +75,14 @@ Partial Public Class Form1
 
 		If read > 0 Then
 			state.sb.Append(Encoding.Default.GetString(state.buffer, 0, read))
-			' InStr is 1-based, so "hi[messageend]" gives 3 and the first 2 characters, "hi", are
-			' echoed.
+			' InStr is 1-based, so "hi[messageend]" gives 3: the first 2 characters, "hi", are
+			' echoed and the first 14, through the marker, are removed.
 			Dim index As Integer = InStr(state.sb.ToString, "[messageend]")
-			If index > 0 Then
+			While index > 0
 				Send(handler, Mid(state.sb.ToString, 1, index - 1))
-				state.sb.Remove(0, state.sb.Length)
-			End If
+				state.sb.Remove(0, index + 11)
+				index = InStr(state.sb.ToString, "[messageend]")
+			End While
 		End If
 
 		handler.BeginReceive(state.buffer, 0, 1024, 0, New AsyncCallback(AddressOf CallbackReceive), state)

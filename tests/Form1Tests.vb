@@ -50,6 +50,12 @@ Public Class Form1Tests
 		send(first, "next[messageend]")
 		Assert.Equal("next", receive(first, 4))
 
+		' Messages that share one read are each echoed, and what follows the last marker is kept.
+		send(first, "one[messageend]two[messageend]thr")
+		Thread.Sleep(200)
+		send(first, "ee[messageend]")
+		Assert.Equal("onetwothree", receive(first, 11))
+
 		' A client that closes its side has its connection closed by the server.
 		second.Client.Shutdown(SocketShutdown.Send)
 		Assert.Equal(0, second.GetStream.Read(New Byte(0) {}, 0, 1))
