@@ -65,9 +65,14 @@ Partial Public Class Form1
 	Private Sub CallbackReceive(ByVal ar As System.IAsyncResult)
 		Dim state As StateObject = ar.AsyncState
 		Dim handler As Socket = state.workSocket
-		Dim read As Int32 = handler.EndReceive(ar)
+		Dim read As Int32
+		Try
+			read = handler.EndReceive(ar)
+		Catch ex As SocketException
+			read = 0
+		End Try
 
-		' Zero bytes means the client closed its side, so no further receive is posted.
+		' Zero bytes means the client closed or reset its side, so no further receive is posted.
 		If read = 0 Then
 			handler.Close()
 			Return
@@ -94,7 +99,12 @@ Partial Public Class Form1
 	End Sub
 
 	Private Shared Sub CallbackSend(ByVal ar As IAsyncResult)
-		Dim bytesSent As Int32 = ar.AsyncState.EndSend(ar)
+		' The client may have closed or reset its side, and its socket closed, before the echo went out.
+		Try
+			Dim bytesSent As Int32 = ar.AsyncState.EndSend(ar)
+		Catch ex As SocketException
+		Catch ex As ObjectDisposedException
+		End Try
 	End Sub
 
 	Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
