@@ -95,7 +95,9 @@ Partial Public Class Form1
 
 	Private Shared Sub Send(ByVal handler As Socket, ByVal data As String)
 		Dim byteData() As Byte = Encoding.Default.GetBytes(data)
-		handler.BeginSend(byteData, 0, byteData.Length, 0, AddressOf CallbackSend, handler)
+		' Waits until the echo is handed to the system, so a close on the client's end of input
+		' cannot drop it.
+		handler.BeginSend(byteData, 0, byteData.Length, 0, AddressOf CallbackSend, handler).AsyncWaitHandle.WaitOne()
 	End Sub
 
 	Private Shared Sub CallbackSend(ByVal ar As IAsyncResult)

@@ -56,6 +56,15 @@ Public Class Form1Tests
 		send(first, "ee[messageend]")
 		Assert.Equal("onetwothree", receive(first, 11))
 
+		' A client that closes its side right after its message still gets the echo.
+		For tries As Integer = 1 To 10
+			Dim closing As New TcpClient(Dns.GetHostName, 11000)
+			send(closing, "bye[messageend]")
+			closing.Client.Shutdown(SocketShutdown.Send)
+			Assert.Equal("bye", receive(closing, 3))
+			closing.Close()
+		Next
+
 		' A client that closes its side has its connection closed by the server.
 		second.Client.Shutdown(SocketShutdown.Send)
 		Assert.Equal(0, second.GetStream.Read(New Byte(0) {}, 0, 1))
