@@ -101,7 +101,7 @@ Partial Public Class Form1
 	End Sub
 
 	Private Shared Sub CallbackSend(ByVal ar As IAsyncResult)
-		' The client may have closed or reset its side, and its socket closed, before the echo went out.
+		' EndSend fails when the client reset its side, or its socket was closed before this callback ran.
 		Try
 			Dim bytesSent As Int32 = ar.AsyncState.EndSend(ar)
 		Catch ex As SocketException
