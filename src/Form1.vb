@@ -9,6 +9,7 @@ Public Class StateObject
 	Public workSocket As Socket = Nothing
 	Public buffer(1024) As Byte
 	Public sb As New StringBuilder
+	Public decoder As Decoder = Encoding.Default.GetDecoder
 End Class 'StateObject
 
 Partial Public Class Form1
@@ -79,7 +80,10 @@ Partial Public Class Form1
 		End If
 
 		If read > 0 Then
-			state.sb.Append(Encoding.Default.GetString(state.buffer, 0, read))
+			' The decoder keeps the bytes of a character that the read split until the next read.
+			Dim chars(state.decoder.GetCharCount(state.buffer, 0, read) - 1) As Char
+			state.decoder.GetChars(state.buffer, 0, read, chars, 0)
+			state.sb.Append(chars)
 			' InStr is 1-based, so "hi[messageend]" gives 3: the first 2 characters, "hi", are
 			' echoed and the first 14, through the marker, are removed.
 			Dim index As Integer = InStr(state.sb.ToString, "[messageend]")

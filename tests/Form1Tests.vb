@@ -56,6 +56,11 @@ Public Class Form1Tests
 		send(first, "ee[messageend]")
 		Assert.Equal("onetwothree", receive(first, 11))
 
+		' A character whose bytes are split between two reads comes back whole.
+		Dim split As String = New String("a"c, 1023) & "é"
+		send(first, split & "[messageend]")
+		Assert.Equal(split, receive(first, 1025))
+
 		' A client that closes its side right after its message still gets the echo.
 		For tries As Integer = 1 To 10
 			Dim closing As New TcpClient(Dns.GetHostName, 11000)
