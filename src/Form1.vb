@@ -107,7 +107,7 @@ Partial Public Class Form1
 	Private Shared Sub CallbackSend(ByVal ar As IAsyncResult)
 		' EndSend fails when the client reset its side, or its socket was closed before this callback ran.
 		Try
-			Dim bytesSent As Int32 = ar.AsyncState.EndSend(ar)
+			ar.AsyncState.EndSend(ar)
 		Catch ex As SocketException
 		Catch ex As ObjectDisposedException
 		End Try
